@@ -121,7 +121,7 @@ Public Class clsCashSys
                         _CashTS(i, 2) = Now.ToString
                     Else
                         'id - другой
-                        If DateDiff(DateInterval.Second, _CashTS(i, 2), Now) > 300 Then
+                        If DateDiff(DateInterval.Second, CDate(_CashTS(i, 2)), Now) > 300 Then
                             'время вышло - коды счётчиков осбождаем
                             _CashTS(i, 3) = 0
                         Else
@@ -212,7 +212,7 @@ Public Class clsCashSys
                     'таблица locked
                     If _CashTS(i, 1) <> _id Then
                         'id - другой
-                        If DateDiff(DateInterval.Second, _CashTS(i, 2), Now) <= 300 Then
+                        If DateDiff(DateInterval.Second, CDate(_CashTS(i, 2)), Now) <= 300 Then
                             'лочка наше всё
                             locked = True
                         End If

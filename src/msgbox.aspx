@@ -1,0 +1,12 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="CashInet._msgbox" %>
+<!DOCTYPE html>
+<html>
+<head><meta http-equiv="Content-Type" content="text/html; charset=utf-8"><title></title></head>
+<body>
+<form id="form1" runat="server">
+<asp:Label ID="lblHead" runat="server" /><br>
+<asp:Label ID="lblPoruka" runat="server" /><br>
+<asp:ImageButton ID="btnClose" runat="server" />
+</form>
+</body>
+</html>
