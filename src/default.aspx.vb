@@ -70,7 +70,7 @@ Public Class _default
         If Session("CashName") = "" Then
             LangID = CInt(clsCashSys.GetPRIBEZORegistry("CASH", "", "LangID", ""))
             clientdbase = clsCashSys.GetPRIBEZORegistry("CASH", "Paths", "Locale", "")
-            CIPEx = clsCashDB.GetAppState("CIPEx").Replace(" ", "")
+            If Dir(clsCashSys.GetPRIBEZORegistry("CASH", "Paths", "ProgramData", "") & "\cashdb.cdb") <> "" Then CIPEx = clsCashDB.GetAppState("CIPEx").Replace(" ", "")
             If LangID = 2 Then
                 Session("CashName") = "Priručnik o novčanicama"
             ElseIf LangID = 3 Then
