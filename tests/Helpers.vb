@@ -78,7 +78,7 @@ Public Class Site
         listener.Stop()
         Url = "http://127.0.0.1:" & port & "/"
 
-        Dim info As New ProcessStartInfo("bash", "start.sh") With {.WorkingDirectory = Root, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim info As New ProcessStartInfo("bash", "start.sh") With {.WorkingDirectory = Root, .UseShellExecute = False}
         info.EnvironmentVariables("CASH_PORT") = port.ToString()
         info.EnvironmentVariables("CASH_DATA") = Db.Folder
         info.EnvironmentVariables("CASH_LANGID") = langId.ToString()
