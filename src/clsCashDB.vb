@@ -4,7 +4,7 @@ Imports CashInet.clsCashSys
 
 ''' <summary>
 ''' Shared data access for all requests. Pages are cached in one DataTable keyed by FileName and
-''' guarded by the _CacheWrite and _CacheFlush flags.
+''' guarded by its lock and the _CacheWrite and _CacheFlush flags.
 ''' </summary>
 Public Class clsCashDB
 
@@ -67,7 +67,10 @@ Public Class clsCashDB
         End If
 
         _CacheFlush = True
-
+        ' The table is rebuilt under its lock. FlushFailed lets the lock go again when the rebuild
+        ' fails.
+        System.Threading.Monitor.Enter(_ObjectData)
+        On Error GoTo FlushFailed
 
         _ObjectData.Clear()
         _ObjectData.Dispose()
@@ -112,6 +115,13 @@ Public Class clsCashDB
         _connO = Nothing
 
         _CacheFlush = False
+        System.Threading.Monitor.Exit(_ObjectData)
+        Exit Sub
+FlushFailed:
+        _CacheFlush = False
+        System.Threading.Monitor.Exit(_ObjectData)
+        If Not _connO Is Nothing Then _connO.Close()
+        Throw Err.GetException()
     End Sub
 
     ''' <summary>
@@ -126,10 +136,14 @@ Public Class clsCashDB
             Loop Until Not _CacheFlush
         End If
 
+        ' The table is read and loaded under its lock, by one request at a time. LoadFailed lets
+        ' the lock go again when a lookup or load fails.
+        System.Threading.Monitor.Enter(_ObjectData)
+        On Error GoTo LoadFailed
         Dim _dr As DataRow = _ObjectData.Rows.Find(_FileName)
         If _dr Is Nothing Then
-            ' Another request is loading, so poll every 20 ms and return as soon as the row
-            ' appears. If that load ends without it, this request queries the database itself.
+            ' Loads hold the lock taken above, so no other load is under way here and this wait is
+            ' skipped.
             If _CacheWrite Then
                 Do
                     System.Threading.Thread.Sleep(20)
@@ -235,7 +249,7 @@ Public Class clsCashDB
                     _ObjectData.Rows.Add(_dr2)
                     _ObjectData.AcceptChanges()
                 End While
-                On Error GoTo 0
+                On Error GoTo LoadFailed
                 _objRdrO.Close()
             End If
 
@@ -243,8 +257,17 @@ Public Class clsCashDB
             _connO = Nothing
 
             _CacheWrite = False
+            System.Threading.Monitor.Exit(_ObjectData)
+            Return _dr
+LoadFailed:
+            ' A failed load clears its flag and closes its connection, so later requests load again.
+            _CacheWrite = False
+            System.Threading.Monitor.Exit(_ObjectData)
+            If Not _connO Is Nothing Then _connO.Close()
+            Throw Err.GetException()
         End If
 
+        System.Threading.Monitor.Exit(_ObjectData)
         Return _dr
     End Function
 
@@ -302,9 +325,10 @@ Public Class clsCashDB
                 ' the shown word list. The previous step is already deleted, so the result is
                 ' empty.
                 If lngRes <> 0 Then         ' Slični pojmovi, pojam nije prazan
-                    strSQL = " INSERT INTO tmpWordPagesSearch ( UserID, Step, FileID) SELECT DISTINCT " & _UserID & " as UserID, " & i & " AS Step,Files.FileID FROM tmpWordPagesSearch INNER JOIN Files ON tmpWordPagesSearch.FileID = Files.FileID WHERE ((IndexedPageText Like ?) AND (tmpWordPagesSearch.Step=" & i - 1 & "));"
+                    strSQL = " INSERT INTO tmpWordPagesSearch ( UserID, Step, FileID) SELECT DISTINCT " & _UserID & " as UserID, " & i & " AS Step,Files.FileID FROM tmpWordPagesSearch INNER JOIN Files ON tmpWordPagesSearch.FileID = Files.FileID WHERE ((IndexedPageText Like ?) AND (tmpWordPagesSearch.Step=" & i - 1 & ") AND (tmpWordPagesSearch.UserID=?));"
                     _cmdReadW = New OleDbCommand(strSQL, _connW)
                     AddTextParam(_cmdReadW, strText)
+                    _cmdReadW.Parameters.AddWithValue("?", _UserID)
                     lngRes = _cmdReadW.ExecuteNonQuery()
                     strSQL = "DELETE tmpWordPagesSearch.* FROM tmpWordPagesSearch WHERE tmpWordPagesSearch.UserID=" & _UserID & " AND tmpWordPagesSearch.Step=" & i - 1 & ";"
                     _cmdReadW = New OleDbCommand(strSQL, _connW)
@@ -313,13 +337,13 @@ Public Class clsCashDB
             Next
 
 
-            strSQL = "SELECT DISTINCTROW Files.* FROM Files INNER JOIN tmpWordPagesSearch ON Files.FileID = tmpWordPagesSearch.FileID  ORDER BY GroupDescription, FileDescription;"
+            strSQL = "SELECT DISTINCTROW Files.* FROM Files INNER JOIN tmpWordPagesSearch ON Files.FileID = tmpWordPagesSearch.FileID WHERE (tmpWordPagesSearch.UserID=?) ORDER BY GroupDescription, FileDescription;"
 
         Else
 
             ' OR mode uses one Like per word. The patterns are collected in _aLike in placeholder
-            ' order and bound later. In AND mode _aLike stays empty because the final query has no
-            ' placeholders.
+            ' order and bound later. In AND mode _aLike stays empty because the final query's only
+            ' placeholder is the UserID, bound after them.
             Dim strSQL1 As String = "SELECT DISTINCTROW Files.* FROM Files"
             Dim strSQL2 As String = " WHERE (IndexedPageText Like ?)"
             _aLike.Add(strText)
@@ -367,6 +391,7 @@ Public Class clsCashDB
         For Each strLike As String In _aLike
             AddTextParam(_cmdReadW, strLike)
         Next
+        If _FindAnd Then _cmdReadW.Parameters.AddWithValue("?", _UserID)
         _objRdrW = _cmdReadW.ExecuteReader()
 
         intZ = 0

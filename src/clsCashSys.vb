@@ -21,6 +21,7 @@ Public Class clsCashSys
         ' If the subkey cannot be opened, the assignment is skipped and the result is Nothing, not
         ' the default.
         ret = rSub.GetValue(_ValueName, _DefaultValue)
+        rSub.Close()
         On Error GoTo 0
 
         Return ret

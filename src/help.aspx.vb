@@ -45,7 +45,7 @@ Public Class _help
         End If
 
         whereIn = Request.QueryString("id")
-        kljuc = whereIn
+        kljuc = ""
         ' An empty id maps to the front page at section "000-top".
         If whereIn = "" Then whereIn = "chelp-000-top"
 
@@ -100,7 +100,7 @@ Public Class _help
                 If Len(kljuc) > 0 Then
                     kljuc = "con" & kljuc
                     kljuc = Replace(kljuc, "-", ".htm#")
-                    bPageText = Replace(bPageText, "/cashhlp/con000.htm", "/cashhlp/" & kljuc)
+                    bPageText = Replace(bPageText, "/cashhlp/con000.htm", "/cashhlp/" & Server.HtmlEncode(kljuc))
                 End If
 
                 bPageText = Replace(bPageText, "cashclient=''", "cashclient=" & Session("ClientNum"))

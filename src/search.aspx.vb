@@ -21,7 +21,8 @@ Public Class _search
 #End Region
 
     ''' <summary>
-    ''' Set only by Close, so that the PreRender handler starts no search on the same postback.
+    ''' Set by Close, and by Search once it has searched, so that the PreRender handler starts no
+    ''' search on the same postback.
     ''' </summary>
     Private _Cancel As Boolean
 
@@ -66,6 +67,7 @@ Public Class _search
     End Sub
     Private Sub btnSearch_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSearch.Click
         StartSearch()
+        _Cancel = True
         End Sub
 
     ''' <summary>
@@ -93,8 +95,8 @@ Public Class _search
     End Sub
 
     ''' <summary>
-    ''' Runs StartSearch on every request where Close was not clicked. On first load the box is
-    ''' empty, so it only gets focus.
+    ''' Runs StartSearch on every request where neither Close nor Search was clicked. On first
+    ''' load the box is empty, so it only gets focus.
     ''' </summary>
     Private Sub txtSearchText_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSearchText.PreRender
         If _Cancel = False Then

@@ -96,6 +96,21 @@ Public Class CashDBTests
     End Sub
 
     <Fact>
+    Public Sub GetObjectLoadsAgainAfterALoadFailedWithoutTheDatabase()
+        Assert.Null(clsCashDB.GetObject("\hr\x.htm"))
+        _Db.AddPage("\hr\x.htm", "X")
+        IO.File.Move(_Db.File, _Db.File & ".away")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() clsCashDB.GetObject("\hr\x.htm"))
+        Finally
+            IO.File.Move(_Db.File & ".away", _Db.File)
+        End Try
+        Dim load As Task(Of DataRow) = Task.Run(Function() clsCashDB.GetObject("\hr\x.htm"))
+        Assert.True(load.Wait(10000))
+        Assert.Equal("X", load.Result("PageText"))
+    End Sub
+
+    <Fact>
     Public Sub CheckIfNewReportsAChangeOnce()
         AddClient("pc-n", "r1", True, False, True)
         Dim clientNum As Long = CLng(_Db.Scalar("SELECT KlijentID FROM [Spisak klijenata]"))

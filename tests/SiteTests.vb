@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
@@ -17,6 +18,7 @@ Public Class HrSite
         Db.AddPage("\hr\123\123a.htm", "A", "alpha beta", "Page A")
         Db.AddPage("\hr\123\123b.htm", "B", "alpha", "Page B")
         Db.AddPage("\hr\123\123c.htm", "C", "gamma", "Page C")
+        Db.AddPage("\hr\123\123d.htm", "D", "beta", "Page D")
         Db.AddPage("\hr\cashhlp\cashhlp.htm", "<title>CASH - Upute o uporabi</title><iframe src=""../hr/cashhlp/con000.htm""></iframe>")
         Db.AddPage("\hr\cashhlp\con005.htm", "<img src=""../../shared/h.gif"">")
         Db.Exec("INSERT INTO Files (FileName, FileTypeID, BinValue) VALUES ('\shared\123\x.gif', 3, ?)", New Byte() {71, 73, 70, 56, 57, 97})
@@ -69,7 +71,8 @@ Public Class SiteTests
     <Fact>
     Public Sub SearchWritesTheResultPageThatTheViewerServes()
         Dim browser As Browser = NewBrowser().LogIn("search")
-        Assert.Contains("location.href=", browser.PostBack("search.aspx", "txtSearchText=alpha", "btnSearch.x=1", "btnSearch.y=1"))
+        Dim answer As String = browser.PostBack("search.aspx", "txtSearchText=alpha", "btnSearch.x=1", "btnSearch.y=1")
+        Assert.Single(Regex.Matches(answer, "location\.href="))
         Dim page As String = browser.GetPage("cashinet.aspx?id=/hr/frmcpr7.htm")
         Assert.Contains("alpha: 2", page)
         Assert.Contains("<td catNum=""123a"">Page A</td><td catNum=""123b"" >Page B</td>", page)
@@ -85,6 +88,7 @@ Public Class SiteTests
         Dim page As String = NewBrowser().GetPage("help.aspx?id=chelp-012-abc")
         Assert.Contains("<title>CASH - Upute o uporabi v", page)
         Assert.Contains("src=""help.aspx?id=/hr/cashhlp/con012.htm#abc""", page)
+        Assert.Contains("src=""help.aspx?id=/hr/cashhlp/con012.htm#a&quot;b""", NewBrowser().GetPage("help.aspx?id=chelp-012-a%22b"))
     End Sub
 
     ' Start page
@@ -192,11 +196,14 @@ Public Class SiteTests
     <Fact>
     Public Sub SearchForAllWordsKeepsPagesWithEveryWordAndBlanksTheOddSlot()
         Dim browser As Browser = NewBrowser().LogIn("search", 8)
+        ' Another user's search, under way, holds a first-step row of a page with "beta" alone.
+        _Site.Db.Exec("INSERT INTO tmpWordPagesSearch (UserID, Step, FileID) SELECT 99, 0, FileID FROM Files WHERE FileName = '\hr\123\123d.htm'")
         browser.PostBack("search.aspx", "txtSearchText=alpha  beta", "chkAnd=on", "btnSearch.x=1", "btnSearch.y=1")
         Dim page As String = browser.GetPage("cashinet.aspx?id=/hr/frmcpr8.htm")
         Assert.Contains("alpha  beta: 1", page)
         Assert.Contains("<td catNum=""123a"">Page A</td><td >&nbsp;</td>", page)
-        Assert.Equal(0L, _Site.Db.Scalar("SELECT COUNT(*) FROM tmpWordPagesSearch"))
+        Assert.Equal("99", _Site.Db.Scalar("SELECT group_concat(UserID) FROM tmpWordPagesSearch"))
+        _Site.Db.Exec("DELETE FROM tmpWordPagesSearch")
     End Sub
 
     <Fact>
