@@ -30,7 +30,7 @@ Public Class _search
     ''' A session with Pass 0 is redirected and the response ends. _Cancel is reset on every request
     ''' before any click handler runs.
     ''' </summary>
-    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.Load
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session("Pass") = 0 Then Response.Redirect("default.aspx", 1)
         _Cancel = False
 
@@ -80,9 +80,7 @@ Public Class _search
         txtSearchText.Text = Trim(txtSearchText.Text)
 
         If txtSearchText.Text <> "" Then
-            Dim search As Integer
-
-            search = clsCashDB.Search(txtSearchText.Text, chkAnd.Checked, Session("ClientNum"), Session("ClientNum"))
+            clsCashDB.Search(txtSearchText.Text, chkAnd.Checked, Session("ClientNum"), Session("ClientNum"))
             Response.Write("<!DOCTYPE html><html><head><meta http-equiv=""X-UA-Compatible"" content=""IE=edge""><meta http-equiv=""Content-Type"" content=""text/html; charset=utf-8"">" & _
                            "<title></title><script type=""text/javascript"">")
             Response.Write("parent.document.getElementById('cash_search').style.display='none';")
