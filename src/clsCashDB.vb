@@ -142,17 +142,7 @@ FlushFailed:
         On Error GoTo LoadFailed
         Dim _dr As DataRow = _ObjectData.Rows.Find(_FileName)
         If _dr Is Nothing Then
-            ' Loads hold the lock taken above, so no other load is under way here and this wait is
-            ' skipped.
-            If _CacheWrite Then
-                Do
-                    System.Threading.Thread.Sleep(20)
-                    _dr = _ObjectData.Rows.Find(_FileName)
-                    If Not _dr Is Nothing Then Return _dr
-                Loop Until Not _CacheWrite
-            End If
-
-            ' Makes FlushCache and other GetObject calls wait until this load ends.
+            ' Makes FlushCache wait until this load ends.
             _CacheWrite = True
             Dim _dr2 As DataRow = Nothing
             Dim strText As String
